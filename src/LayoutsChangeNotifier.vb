@@ -1,6 +1,6 @@
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
-Imports JTBW_AutoCAD.Commons1
+Imports PELREDEX_AutoCAD.Commons1
 Imports App.Resources
 
 Public Class LayoutsChangeNotifier

@@ -177,6 +177,10 @@ Partial Public Class ucLayouts
 	End Sub
 #End Region
 
+	Friend Function GetActivateButton() As Button
+		Return cmdActivate
+	End Function
+
 	Private Sub cmdActivate_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdActivate.Click
 		' The button is hidden once EnterActivationKey returns the licensed status.
 		If Commands.LicenseInfo.EnterActivationKey(StringTable.GetString39(), 0L) = Commands.LicensedStatus Then
@@ -410,7 +414,17 @@ Partial Public Class ucLayouts
 
 #Region "Sort"
 	Private Sub SortGrid()
-		LayoutGridView.Sort(LayoutGridView.Columns("LayoutName"), System.ComponentModel.ListSortDirection.Ascending)
+		' Mono's Sort(column, direction) raises no SortCompare, and its Sort(IComparer) moves rows while
+		' it compares and drops the current cell; so the rows are put in SortCompare's order first,
+		' the grid takes that order, and the current layout's row is selected again.
+		Dim ordered = LayoutGridView.Rows.Cast(Of DataGridViewRow).ToList
+		ordered.Sort(Function(row1, row2)
+						 Dim args As New DataGridViewSortCompareEventArgs(LayoutGridView.Columns("LayoutName"), row1.Cells(0).Value, row2.Cells(0).Value, row1.Index, row2.Index)
+						 LayoutGridView_SortCompare(LayoutGridView, args)
+						 Return args.SortResult
+					 End Function)
+		LayoutGridView.Sort(Comparer(Of DataGridViewRow).Create(Function(row1, row2) ordered.IndexOf(row1) - ordered.IndexOf(row2)))
+		SelectLayout()
 	End Sub
 	''' <summary>
 	''' TabOrder 0 always sorts first. _SortMode 0 orders by TabOrder, 1 by name A to Z, and 2 by

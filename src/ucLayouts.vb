@@ -3,7 +3,18 @@ Imports PELREDEX_AutoCAD.Commons1
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports App.Resources
 
+<Assembly: Autodesk.AutoCAD.Runtime.ExtensionApplication(GetType(Bootstrap))>
+
 Friend Class Bootstrap
+    Implements Autodesk.AutoCAD.Runtime.IExtensionApplication
+
+    Public Sub Initialize() Implements Autodesk.AutoCAD.Runtime.IExtensionApplication.Initialize
+        Start()
+    End Sub
+
+    Public Sub Terminate() Implements Autodesk.AutoCAD.Runtime.IExtensionApplication.Terminate
+        Shutdown()
+    End Sub
 
     ''' <summary>
     ''' Runs on load; the license object is built only outside development mode, so LicenseInfo
