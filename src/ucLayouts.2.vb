@@ -416,7 +416,8 @@ Partial Public Class ucLayouts
 	Private Sub SortGrid()
 		' Mono's Sort(column, direction) raises no SortCompare, and its Sort(IComparer) moves rows while
 		' it compares and drops the current cell; so the rows are put in SortCompare's order first,
-		' the grid takes that order, and the current layout's row is selected again.
+		' the grid takes that order, and the current cell is set back as the control's own change.
+		Dim current = LayoutGridView.CurrentCell
 		Dim ordered = LayoutGridView.Rows.Cast(Of DataGridViewRow).ToList
 		ordered.Sort(Function(row1, row2)
 						 Dim args As New DataGridViewSortCompareEventArgs(LayoutGridView.Columns("LayoutName"), row1.Cells(0).Value, row2.Cells(0).Value, row1.Index, row2.Index)
@@ -424,7 +425,9 @@ Partial Public Class ucLayouts
 						 Return args.SortResult
 					 End Function)
 		LayoutGridView.Sort(Comparer(Of DataGridViewRow).Create(Function(row1, row2) ordered.IndexOf(row1) - ordered.IndexOf(row2)))
-		SelectLayout()
+		Freeze = True
+		LayoutGridView.CurrentCell = current
+		Freeze = False
 	End Sub
 	''' <summary>
 	''' TabOrder 0 always sorts first. _SortMode 0 orders by TabOrder, 1 by name A to Z, and 2 by
