@@ -8,19 +8,11 @@ Imports App.Resources
 Friend Class Bootstrap
     Implements Autodesk.AutoCAD.Runtime.IExtensionApplication
 
-    Public Sub Initialize() Implements Autodesk.AutoCAD.Runtime.IExtensionApplication.Initialize
-        Start()
-    End Sub
-
-    Public Sub Terminate() Implements Autodesk.AutoCAD.Runtime.IExtensionApplication.Terminate
-        Shutdown()
-    End Sub
-
     ''' <summary>
     ''' Runs on load; the license object is built only outside development mode, so LicenseInfo
     ''' stays Nothing there and every later use of it must be guarded by the same flag.
     ''' </summary>
-    Public Shared Sub Start()
+    Public Sub Start() Implements Autodesk.AutoCAD.Runtime.IExtensionApplication.Initialize
         Activate(StringTable.GetString28())
         Dim options As New FENROTOR_World.LicenseOptions
         If Not Commands.DevelopmentMode Then
@@ -41,7 +33,7 @@ Friend Class Bootstrap
         End If
     End Sub
 
-    Friend Shared Sub Shutdown()
+    Friend Sub Shutdown() Implements Autodesk.AutoCAD.Runtime.IExtensionApplication.Terminate
     End Sub
 
     Friend Shared Sub ShowWelcomeMessage()

@@ -53,12 +53,7 @@ Public Class JobTests
     Public Sub EditModeRenamesTheLayoutOfAnEditedCellAndEscapeLeavesIt()
         Dim palette = Session.Open()
         Dim grid = palette.LayoutGridView
-        Session.Ui(Sub() grid.CurrentCell = grid.Rows(1).Cells(0))
-        Session.Press(grid, Keys.F2)
-        Session.Ui(Sub()
-                       grid.EditingControl.Text = "Renamed"
-                       grid.EndEdit()
-                   End Sub)
+        Session.Rename(grid, 1, "Renamed")
         Assert.Equal({"Model", "Renamed", "Layout2"}, Session.Drawing())
         Session.Press(grid, Keys.Escape)
         Session.Ui(Sub() Assert.Equal(DataGridViewEditMode.EditProgrammatically, grid.EditMode))

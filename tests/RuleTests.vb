@@ -40,13 +40,7 @@ Public Class RuleTests
     <Fact>
     Public Sub RenameToATakenNameKeepsTheOldNameWithAMessage()
         Dim palette = Session.Open()
-        Dim grid = palette.LayoutGridView
-        Session.Ui(Sub() grid.CurrentCell = grid.Rows(1).Cells(0))
-        Session.Press(grid, Keys.F2)
-        Assert.Equal(StringTable.GetString69(), Session.Answering(Sub()
-                                                                     grid.EditingControl.Text = "layout2"
-                                                                     grid.EndEdit()
-                                                                 End Sub))
+        Assert.Equal(StringTable.GetString69(), Session.Answering(Sub() Session.Rename(palette.LayoutGridView, 1, "layout2")))
         Assert.Equal({"Model", "Layout1", "Layout2"}, Session.Drawing())
         Assert.Equal({"Model", "Layout1", "Layout2"}, Session.Rows(palette))
     End Sub

@@ -68,6 +68,16 @@ Public Module Session
         Ui(Sub() Raise(target, "OnKeyDown", New KeyEventArgs(key)))
     End Sub
 
+    ''' <summary>Types a name into a row's cell in edit mode (F2) and commits it.</summary>
+    Public Sub Rename(grid As DataGridView, row As Integer, name As String)
+        Ui(Sub()
+               grid.CurrentCell = grid.Rows(row).Cells(0)
+               Raise(grid, "OnKeyDown", New KeyEventArgs(Keys.F2))
+               grid.EditingControl.Text = name
+               grid.EndEdit()
+           End Sub)
+    End Sub
+
     ''' <summary>Clicks the context menu's item with that tag, or the saved filter with that text.</summary>
     Public Sub Click(palette As LayoutPalette.ucLayouts, item As Object)
         Ui(Sub() Raise(palette.mnuFilter, "OnItemClicked", New ToolStripItemClickedEventArgs(palette.mnuFilter.Items.Cast(Of ToolStripItem).First(Function(entry) If(entry.Tag, entry.Text).Equals(item)))))
