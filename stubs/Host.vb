@@ -3,8 +3,6 @@
 ' ExtensionApplication attribute names, then runs the commands typed on standard input, one a
 ' line, on the window thread: the plug-in's by their global names, and the host's own
 ' -LAYOUT (New, Copy, Rename, Delete, Set), -TABLE text, NEW, CLOSE and QUIT.
-Imports System.Reflection
-Imports System.Threading
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Runtime

@@ -1,5 +1,3 @@
-Imports System.IO
-Imports System.Reflection
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports PELREDEX_AutoCAD
 
