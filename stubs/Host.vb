@@ -30,6 +30,7 @@ Public Module Host
         Dim windowThread As New Thread(Sub()
                                            AddHandler System.Windows.Forms.Application.ThreadException, Sub(sender, e) Console.WriteLine("; error: " & e.Exception.Message)
                                            Core.Application.MainWindow = New Form With {.Text = "AutoCAD stand-in"}
+                                           ' Making its handle now lets other threads hand it commands.
                                            Core.Application.MainWindow.Handle.ToString()
                                            ' Commands are handed on once the window thread's loop runs.
                                            AddHandler System.Windows.Forms.Application.Idle, Sub() ready.Set()
