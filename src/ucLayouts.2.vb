@@ -795,6 +795,8 @@ Partial Public Class ucLayouts
 				End If
 				Dim newLayout = CType(trans.GetObject(lo.GetLayoutId(
 								 NewLayoutName), OpenMode.ForRead), Layout)
+				' A created layout keeps the tab order CreateLayout gave it, after the last tab.
+				If CurrentLayout Is Nothing Then newTabOrder = newLayout.TabOrder
 				' TabOrder is set explicitly rather than relying on the value given to
 				' CloneLayout.
 				newLayout.UpgradeOpen()

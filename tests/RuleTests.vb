@@ -29,6 +29,18 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub AddWithTheModelLayoutCurrentCreatesANewLayoutAfterTheLastTab()
+        Dim palette = Session.Open("-LAYOUT Set Model")
+        Session.Ui(Sub() palette.cmdAdd.PerformClick())
+        Host.Run("-LAYOUT Set Model")
+        Session.Ui(Sub() palette.cmdAdd.PerformClick())
+        Dim added = StringTable.GetString79() & "Mirr"
+        Assert.Equal({"Model", "Layout1", "Layout2", added & "1", added & "2"}, Session.Drawing())
+        Assert.Equal(Session.Drawing(), Session.Rows(palette))
+        Assert.Equal(added & "2", Session.CurrentLayout())
+    End Sub
+
+    <Fact>
     Public Sub DeleteKeepsTheLastPaperLayoutWithAMessage()
         Dim palette = Session.Open("-LAYOUT Delete Layout2")
         Session.Ui(Sub() palette.LayoutGridView.CurrentCell = palette.LayoutGridView.Rows(1).Cells(0))
