@@ -69,15 +69,15 @@ Public Class LayoutsChangeNotifier
 
             Catch ex As Exception
             End Try
-            Try
-                If Not LayoutManager1 Is Nothing Then RemoveHandler LayoutManager1.LayoutSwitched, AddressOf OnCurrentLayoutChanged
-            Catch ex As Exception
-            End Try
         End If
         ' These come off even when Doc is Nothing (freeze mode), so AllLayoutsIntoRegister can add
         ' them again without subscribing twice.
         RemoveHandler Core.Application.DocumentManager.DocumentActivated, AddressOf OnDocActivate
         RemoveHandler Core.Application.DocumentManager.DocumentToBeDestroyed, AddressOf OnDocClose
+        Try
+            If Not LayoutManager1 Is Nothing Then RemoveHandler LayoutManager1.LayoutSwitched, AddressOf OnCurrentLayoutChanged
+        Catch ex As Exception
+        End Try
 
 Cmt:
 2:      RegisteredLayoutsIds = Nothing

@@ -672,9 +672,10 @@ Partial Public Class ucLayouts
 				Catch ex As Exception
 					DeleteFail = True
 					errLayout &= StringTable.GetString73() & deleteName
+					RowFailures.RemoveAll(Function(row) CStr(row.Cells(0).Value) = deleteName)
 				End Try
 			Next
-			' Holds both rows of already-erased layouts and rows queued for deletion.
+			' Holds both rows of already-erased layouts and rows of the layouts deleted above.
 			If RowFailures.Count > 0 Then
 				For Each row As DataGridViewRow In RowFailures
 					Try
@@ -918,7 +919,7 @@ Partial Public Class ucLayouts
 			filter = filter.Trim
 			If filter <> StringTable.GetString39() Then theMenu.Items.Add(filter.Trim)
 		Next
-		If mnuFilter.Items.Count > 2 Then
+		If mnuFilter.Items.Count > If(Commands.DevelopmentMode, 2, 1) Then
 			newTss = New ToolStripSeparator
 			theMenu.Items.Add(newTss)
 			newTss.Tag = -1
@@ -1136,7 +1137,8 @@ Partial Public Class ucLayouts
 	''' <summary>
 	''' This second SelectionChanged handler acts only when no drag is under way. The last selected
 	''' row below row 0 gets a 7-pixel divider and is made taller by the same amount; that strip is
-	''' the drag handle. All other rows are reset to the stored height.
+	''' the drag handle. All other rows are reset to the stored height; row 0 keeps the 2-pixel
+	''' divider from ReLoad and adds it, as the row-height handler does.
 	''' </summary>
 	Private Sub LayoutGridView_SelectionChangedDivider(ByVal sender As Object, ByVal e As EventArgs) Handles LayoutGridView.SelectionChanged
 		If _MouseDownEventArgs Is Nothing Then
@@ -1144,8 +1146,8 @@ Partial Public Class ucLayouts
 			_disableRepositionDialog = True
 			For Each row As DataGridViewRow In LayoutGridView.Rows
 				If row.Selected AndAlso row.Index > 0 Then _MouseDownRowCache = row
-				row.DividerHeight = 0
-				row.Height = CInt(My.Settings.RowHeight)
+				If row.Index > 0 Then row.DividerHeight = 0
+				row.Height = CInt(My.Settings.RowHeight) + row.DividerHeight
 			Next
 			If _MouseDownRowCache IsNot Nothing Then
 				_MouseDownRowCache.DividerHeight = 7
@@ -1226,8 +1228,9 @@ Partial Public Class ucLayouts
 		If ClosestRow Is Nothing Then
 			' Dropped outside any row: above the drag start means after row 0; otherwise the rows
 			' go to the end.
-			If e.Y < _MouseDownEventArgs.Y Then ' start of the list
+			If p.PointToClient(New Point(e.X, e.Y)).Y < _MouseDownEventArgs.Y Then ' start of the list
 				InsertAfter = 0
+				ClosestRow = p.Rows(0)
 			Else
 				ClosestRow = p.Rows(p.Rows.Count - 1)
 				InsertAfter = -1

@@ -127,8 +127,20 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub SaveOrderMakesTheGridOrderTheTabOrder()
+    Public Sub DroppedRowsAndSaveOrderMakeTheGridOrderTheTabOrder()
         Dim palette = Session.Open("-LAYOUT New Abc")
+        Dim grid = palette.LayoutGridView
+        ' The last row, pressed on its handle, is dropped above that point but beside the rows:
+        ' the press and first move set what the drag leaves for the drop.
+        Session.Ui(Sub()
+                       grid.CurrentCell = grid.Rows(3).Cells(0)
+                       Dim flags = BindingFlags.NonPublic Or BindingFlags.Instance
+                       CType(GetType(ucLayouts).GetField("_MoveLayouts", flags).GetValue(palette), Collection).Add(grid.Rows(3))
+                       GetType(ucLayouts).GetField("_MouseDownEventArgs", flags).SetValue(palette, New MouseEventArgs(MouseButtons.Left, 0, 20, grid.GetRowDisplayRectangle(3, False).Bottom - 3, 0))
+                       Dim drop = grid.PointToScreen(New Point(grid.ClientSize.Width - 2, grid.GetRowDisplayRectangle(1, False).Top + 4))
+                       Session.Raise(grid, "OnDragDrop", New DragEventArgs(Nothing, 0, drop.X, drop.Y, DragDropEffects.Move, DragDropEffects.Move))
+                   End Sub)
+        Assert.Equal({"Model", "Abc", "Layout1", "Layout2"}, Session.Drawing())
         Session.Click(palette, 3)
         Session.Click(palette, 7)
         Assert.Equal({"Model", "Layout2", "Layout1", "Abc"}, Session.Drawing())
