@@ -7,12 +7,12 @@ Public Class LayoutsChangeNotifier
 
 #Region "Layout Change Watcher"
 
-    Private Timer1 As New System.Windows.Forms.Timer
+    Private BatchTimer As New System.Windows.Forms.Timer
     Private ChangeWasUndone As Boolean
 
-    Private LayoutsIds As New Collection
-    Private LayoutsIdsChanged As New Collection
-    Private LayoutsIdsAdded As New Collection
+    Private AddedLayoutIds As New Collection
+    Private ErasedLayoutIds As New Collection
+    Private ModifiedLayoutIds As New Collection
 
     Public Event DocActivate(NewDoc As Document)
     Public Event CurrentLayoutChanged()
@@ -61,7 +61,6 @@ Public Class LayoutsChangeNotifier
                     tr.Commit()
                 End Using
             End If
-1:
             Try
                 RemoveHandler Db.ObjectAppended, AddressOf OnObjectAppendedEvent
                 RemoveHandler Db.ObjectUnappended, AddressOf OnObjectUnappendedEvent
@@ -80,7 +79,7 @@ Public Class LayoutsChangeNotifier
         End Try
 
 Cmt:
-2:      RegisteredLayoutsIds = Nothing
+        RegisteredLayoutsIds = Nothing
     End Sub
 
     Public Sub New()
@@ -188,9 +187,9 @@ Cmt:
     End Sub
 
     Private Sub ClearPendingChanges()
-        LayoutsIds.Clear()
-        LayoutsIdsChanged.Clear()
-        LayoutsIdsAdded.Clear()
+        AddedLayoutIds.Clear()
+        ErasedLayoutIds.Clear()
+        ModifiedLayoutIds.Clear()
     End Sub
 
     ' Closing a document
@@ -210,7 +209,7 @@ Cmt:
     Private Sub OnCurrentLayoutChanged(sender As Object, e As LayoutEventArgs)
         If Doc Is Nothing Then Exit Sub
         LogDebug(StringTable.GetString21() & e.Name)
-        OnViewportChange()
+        OnLayoutChange()
 
     End Sub
 
@@ -225,9 +224,9 @@ Cmt:
             LogDebug(StringTable.GetString22())
             ' Erased is False when an erase is undone, so the layout counts as added again.
             If e.Erased Then
-                OnViewportChange(Nothing, Layout1)
+                OnLayoutChange(Nothing, Layout1)
             Else
-                OnViewportChange(Layout1)
+                OnLayoutChange(Layout1)
             End If
 
         Catch ex As Exception
@@ -240,7 +239,7 @@ Cmt:
             Dim Layout1 As Layout = e.DBObject
             addLayoutToRegister(Layout1)
             LogDebug(StringTable.GetString23())
-            OnViewportChange(Layout1)
+            OnLayoutChange(Layout1)
         Catch ex As Exception
         End Try
     End Sub
@@ -253,7 +252,7 @@ Cmt:
 
             LogDebug(StringTable.GetString24())
 
-            OnViewportChange(Nothing, Layout1)
+            OnLayoutChange(Nothing, Layout1)
 
 
         Catch ex As Exception
@@ -265,32 +264,32 @@ Cmt:
     Private Sub OnLayoutModified(sender As Object, e As EventArgs)
         If Doc Is Nothing Then Exit Sub
         LogDebug(StringTable.GetString25())
-        OnViewportChange(, , sender)
+        OnLayoutChange(, , sender)
     End Sub
 
-    Private Sub OnViewportChange(Optional Layout As Layout = Nothing, Optional LayoutErased As Layout = Nothing, Optional LayoutModified As Layout = Nothing, Optional ChangeUndone As Boolean = False)
+    Private Sub OnLayoutChange(Optional Layout As Layout = Nothing, Optional LayoutErased As Layout = Nothing, Optional LayoutModified As Layout = Nothing, Optional ChangeUndone As Boolean = False)
 
         ' Only the first change of a batch starts the timer and raises AreChanging. Later changes
         ' just add IDs, so a batch closes 500 ms after its first change, not its last.
-        If Timer1.Enabled Then
+        If BatchTimer.Enabled Then
         Else
             RaiseEvent AreChanging()
-            Timer1.Enabled = True
-            Timer1.Interval = 500
-            AddHandler Timer1.Tick, AddressOf OnTimerEvent
+            BatchTimer.Enabled = True
+            BatchTimer.Interval = 500
+            AddHandler BatchTimer.Tick, AddressOf OnTimerEvent
 
         End If
         ' Collection.Add throws on a duplicate key. Ignoring it keeps each layout once per
         ' collection per batch.
         On Error Resume Next
         If Not Layout Is Nothing Then
-            LayoutsIds.Add(Layout.ObjectId, Layout.ObjectId.ToString)
+            AddedLayoutIds.Add(Layout.ObjectId, Layout.ObjectId.ToString)
         End If
         If Not LayoutErased Is Nothing Then
-            LayoutsIdsChanged.Add(LayoutErased.ObjectId, LayoutErased.ObjectId.ToString)
+            ErasedLayoutIds.Add(LayoutErased.ObjectId, LayoutErased.ObjectId.ToString)
         End If
         If Not LayoutModified Is Nothing Then
-            LayoutsIdsAdded.Add(LayoutModified.ObjectId, LayoutModified.ObjectId.ToString)
+            ModifiedLayoutIds.Add(LayoutModified.ObjectId, LayoutModified.ObjectId.ToString)
         End If
         ChangeWasUndone = ChangeUndone
         On Error GoTo 0
@@ -310,7 +309,7 @@ Cmt:
         If Core.Application.GetSystemVariable(StringTable.GetString26()) <> 0 Then
             Exit Sub
         End If
-        RemoveHandler Timer1.Tick, AddressOf OnTimerEvent
+        RemoveHandler BatchTimer.Tick, AddressOf OnTimerEvent
 
         ' Handlers come off before the events are raised, so layout changes made by subscribers
         ' are not fed back into this batch. This must also run before AllLayoutsIntoRegister at
@@ -321,34 +320,34 @@ Cmt:
             Using Tr
                 ' Erased layouts are handled first and removed from the other two collections, so
                 ' the later loops raise no Added or Modified event for them.
-                For Each LayoutId In LayoutsIdsChanged
+                For Each LayoutId In ErasedLayoutIds
                     Dim Layout1 As ObjectId = LayoutId
                     If Layout1.IsErased Then
                         RaiseEvent ObjectErased(Layout1)
-                        If LayoutsIdsAdded.Contains(Layout1.ToString) Then
-                            LayoutsIdsAdded.Remove(Layout1.ToString)
+                        If ModifiedLayoutIds.Contains(Layout1.ToString) Then
+                            ModifiedLayoutIds.Remove(Layout1.ToString)
                         End If
-                        If LayoutsIds.Contains(Layout1.ToString) Then
-                            LayoutsIds.Remove(Layout1.ToString)
+                        If AddedLayoutIds.Contains(Layout1.ToString) Then
+                            AddedLayoutIds.Remove(Layout1.ToString)
                         End If
                     End If
 
                 Next
-                For Each LayoutId In LayoutsIds
+                For Each LayoutId In AddedLayoutIds
                     Dim Layout1 As ObjectId = LayoutId
 
                     If Layout1.IsErased Then
-                        If LayoutsIdsAdded.Contains(Layout1.ToString) Then LayoutsIdsAdded.Remove(Layout1.ToString)
+                        If ModifiedLayoutIds.Contains(Layout1.ToString) Then ModifiedLayoutIds.Remove(Layout1.ToString)
                         RaiseEvent ObjectErased(Layout1)
 
                     Else
                         Dim LayoutUp As Layout = Tr.GetObject(Layout1, OpenMode.ForRead)
                         RaiseEvent Added(LayoutUp)
                         ' A layout in both collections gets only the Added event.
-                        If LayoutsIdsAdded.Contains(Layout1.ToString) Then LayoutsIdsAdded.Remove(Layout1.ToString)
+                        If ModifiedLayoutIds.Contains(Layout1.ToString) Then ModifiedLayoutIds.Remove(Layout1.ToString)
                     End If
                 Next
-                For Each LayoutId In LayoutsIdsAdded
+                For Each LayoutId In ModifiedLayoutIds
                     Dim Layout1 As ObjectId = LayoutId
                     If Layout1.IsErased Then
                         RaiseEvent ObjectErased(Layout1)
@@ -363,13 +362,13 @@ Cmt:
             RaiseEvent ChangesDone()
         Catch ex As Exception
         End Try
-        LayoutsIds = New Collection
+        AddedLayoutIds = New Collection
 
-        LayoutsIdsChanged = New Collection
-        LayoutsIdsAdded = New Collection
+        ErasedLayoutIds = New Collection
+        ModifiedLayoutIds = New Collection
         AllLayoutsIntoRegister()
         ' Disabled last, so the next change starts a new batch.
-        Timer1.Enabled = False
+        BatchTimer.Enabled = False
         LogDebug(StringTable.GetString27())
 
     End Sub
