@@ -48,8 +48,8 @@ Partial Public Class ucLayouts
 	''' <summary>
 	''' 有變更是否反應於ActiveSpace的ACAD.SDI
 	''' </summary>
-	Private mReactToLayoutChanges As Boolean
-	Private _disableRepositionDialog As Boolean
+	Private mRefreshingLayoutTabs As Boolean
+	Private _suppressRowHeightChanged As Boolean
 	Private DelayRefreshTimer As New Timer
 	Private GridStyleH_Edit As DataGridViewCellStyle
 	Private GridStyleH_Readonly As DataGridViewCellStyle
@@ -58,7 +58,7 @@ Partial Public Class ucLayouts
 	Private _SortMode As Byte = 0
 	Private _MouseDownRowCache As DataGridViewRow = Nothing
 	Private _MouseDownEventArgs As MouseEventArgs
-	Private _CopyRow As Boolean
+	Private _DragPending As Boolean
 	Private _MoveLayouts As New Collection
 
 	Private Sub DoFreeze(ByVal value As Boolean)
@@ -75,7 +75,7 @@ Partial Public Class ucLayouts
 	Private Sub mParent_StateChanged(sender As Object, e As Autodesk.AutoCAD.Windows.PaletteSetStateEventArgs) Handles mParent.StateChanged
 		' Set only while RefreshLayoutTabs toggles the tab display; palette state events raised
 		' meanwhile are ignored.
-		If mReactToLayoutChanges Then Exit Sub
+		If mRefreshingLayoutTabs Then Exit Sub
 		Dim VisibleNow As Boolean = (e.NewState = Autodesk.AutoCAD.Windows.StateEventIndex.Show)
 		' Showing the palette rebuilds the list before unfreezing. Hiding it freezes, so notifier
 		' events are not processed while it is out of view.
@@ -94,7 +94,7 @@ Partial Public Class ucLayouts
 		Using trans = NewTrans
 			Dim objId = LayoutHelpers.GetCurrentLayoutId()
 			Dim objLayout = CType(trans.GetObject(objId, OpenMode.ForRead), Layout)
-			RemedySearch(objLayout)
+			FindLayoutRow(objLayout)
 			objId = LayoutHelpers.GetCurrentLayoutId()
 			SelectLayout()
 		End Using
@@ -137,10 +137,10 @@ Partial Public Class ucLayouts
 	''' 有新的Layout加入
 	''' </summary>
 	''' <remarks></remarks>
-	Private Sub _Notifier_Added(ByVal Layout As Layout) Handles mNotifier.Added
-		' RemedySearch skips row 0. An existing row is reused; only a layout not yet listed gets a
+	Private Sub mNotifier_Added(ByVal Layout As Layout) Handles mNotifier.Added
+		' FindLayoutRow skips row 0. An existing row is reused; only a layout not yet listed gets a
 		' new row and a recount.
-		Dim row As DataGridViewRow = RemedySearch(Layout)
+		Dim row As DataGridViewRow = FindLayoutRow(Layout)
 		If row Is Nothing Then
 			row = LayoutGridView.Rows(LayoutGridView.Rows.Add())
 			row.Tag = Layout.ObjectId
@@ -155,7 +155,7 @@ Partial Public Class ucLayouts
 	''' </summary>
 	''' <remarks></remarks>
 	Private Sub mNotifier_ObjectErased(ByVal objId As ObjectId) Handles mNotifier.ObjectErased
-		Dim row As DataGridViewRow = RemedySearchObject(objId)
+		Dim row As DataGridViewRow = FindLayoutRowById(objId)
 		If row IsNot Nothing Then
 			' Removing a selected row raises SelectionChanged; the freeze stops that from
 			' activating another layout.
@@ -170,7 +170,7 @@ Partial Public Class ucLayouts
 	''' </summary>
 	''' <remarks></remarks>
 	Private Sub mNotifier_Modified(ByVal Layout As Layout) Handles mNotifier.Modified
-		Dim row As DataGridViewRow = RemedySearch(Layout)
+		Dim row As DataGridViewRow = FindLayoutRow(Layout)
 		If row IsNot Nothing Then
 			AssignRowValues(Layout, row)
 		End If
@@ -281,7 +281,7 @@ Partial Public Class ucLayouts
 		Dim preserveObjects As New Collection
 		Dim trans = NewTrans
 		' Suppresses LayoutGridView_RowHeightChanged while rows are added and styled.
-		_disableRepositionDialog = True
+		_suppressRowHeightChanged = True
 		Using lock = ThisDocument.LockDocument
 			Using trans
 				For Each row As DataGridViewRow In LayoutGridView.Rows
@@ -314,13 +314,13 @@ Partial Public Class ucLayouts
 						RowIndex = LayoutGridView.Rows.Add
 						Dim newRow = LayoutGridView.Rows(RowIndex)
 						newRow.Resizable = DataGridViewTriState.False
-						_disableRepositionDialog = True
+						_suppressRowHeightChanged = True
 						AssignRowValues(layo, newRow)
 					End If
 				Next
 			End Using
 		End Using
-		_disableRepositionDialog = False
+		_suppressRowHeightChanged = False
 
 		LayoutGridView.Rows(0).Height = My.Settings.RowHeight
 		DisplayCount()
@@ -333,18 +333,18 @@ Partial Public Class ucLayouts
 	''' </summary>
 	Private Sub AssignRowValues(ByVal currLayout As Layout, ByVal row As DataGridViewRow)
 		' Static: the style is built once per control instance and shared by every such row.
-		Static GridStyle_noLayoutOut As DataGridViewCellStyle
-		If GridStyle_noLayoutOut Is Nothing Then
-			GridStyle_noLayoutOut = New DataGridViewCellStyle
-			GridStyle_noLayoutOut.BackColor = Color.Black
-			GridStyle_noLayoutOut.ForeColor = Color.White
+		Static GridStyle_ReadOnlyLayout As DataGridViewCellStyle
+		If GridStyle_ReadOnlyLayout Is Nothing Then
+			GridStyle_ReadOnlyLayout = New DataGridViewCellStyle
+			GridStyle_ReadOnlyLayout.BackColor = Color.Black
+			GridStyle_ReadOnlyLayout.ForeColor = Color.White
 		End If
 		row.Tag = currLayout.ObjectId
 		row.Cells("LayoutName").Value = currLayout.LayoutName
 		If currLayout.LayoutName = StringTable.GetString35() Then
 			row.Resizable = DataGridViewTriState.True
 			row.ReadOnly = True
-			row.DefaultCellStyle = GridStyle_noLayoutOut
+			row.DefaultCellStyle = GridStyle_ReadOnlyLayout
 		Else
 			If LayoutHelpers.HasTitleBlock(currLayout) Then
 				LayoutHelpers.HighlightRow(row, True)
@@ -353,7 +353,7 @@ Partial Public Class ucLayouts
 	End Sub
 
 #End Region
-#Region "SelectLayout() RemedySearch() RemedySearchObject()"
+#Region "SelectLayout() FindLayoutRow() FindLayoutRowById()"
 	Private Sub SelectLayout()
 		Freeze = True
 		Dim objId As ObjectId = LayoutHelpers.GetCurrentLayoutId()
@@ -381,7 +381,7 @@ Partial Public Class ucLayouts
 	''' <summary>
 	''' 找出是否已存在, 回傳DataGridViewRow
 	''' </summary>
-	Private Function RemedySearch(ByVal layout As Layout) As DataGridViewRow
+	Private Function FindLayoutRow(ByVal layout As Layout) As DataGridViewRow
 		Dim currentLayoutRow As DataGridViewRow = Nothing
 		For Each row As DataGridViewRow In LayoutGridView.Rows
 			If row.Index <> 0 Then
@@ -397,7 +397,7 @@ Partial Public Class ucLayouts
 	''' <summary>
 	''' 找出是否已存在, 回傳DataGridViewRow
 	''' </summary>
-	Private Function RemedySearchObject(ByVal objId As ObjectId) As DataGridViewRow
+	Private Function FindLayoutRowById(ByVal objId As ObjectId) As DataGridViewRow
 		Dim currentLayoutRow As DataGridViewRow = Nothing
 		For Each row As DataGridViewRow In LayoutGridView.Rows
 			If row.Index <> 0 Then
@@ -596,14 +596,14 @@ Partial Public Class ucLayouts
 	''' </summary>
 	Private Sub ActivateCurrentRow(ByVal sender As Object, ByVal e As EventArgs)
 		Freeze = True
-		Dim errLayout As String = StringTable.GetString39()
+		Dim nameToActivate As String = StringTable.GetString39()
 		Using lock = ThisDocument.LockDocument
 			Dim trans = NewTrans
 			Using trans
 				If LayoutGridView.CurrentRow IsNot Nothing Then
 					Dim objId As ObjectId = LayoutGridView.CurrentRow.Tag
 					Dim currentLayout = CType(trans.GetObject(objId, OpenMode.ForWrite), Layout)
-					If Not currentLayout.IsErased Then errLayout = currentLayout.LayoutName
+					If Not currentLayout.IsErased Then nameToActivate = currentLayout.LayoutName
 				End If
 			End Using
 
@@ -612,8 +612,8 @@ Partial Public Class ucLayouts
 				' drawing first.
 				HostApplicationServices.WorkingDatabase = ThisDatabase()
 				If LayoutManager.Current.CurrentLayout <> StringTable.GetString39() Then
-					LayoutManager.Current.CurrentLayout = errLayout
-					ThisEditor().WriteMessage("Activated: " & errLayout & "   ")
+					LayoutManager.Current.CurrentLayout = nameToActivate
+					ThisEditor().WriteMessage("Activated: " & nameToActivate & "   ")
 				End If
 				LayoutGridView.Focus()
 			Catch ex As Exception ' any error probably means problems with layout name being incorrect
@@ -631,8 +631,8 @@ Partial Public Class ucLayouts
 	''' </summary>
 	Private Sub cmdDelete_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdDelete.Click
 		Freeze = True
-		Dim DeletionFailures As New List(Of String)
-		Dim RowFailures As New List(Of DataGridViewRow)
+		Dim NamesToDelete As New List(Of String)
+		Dim RowsToRemove As New List(Of DataGridViewRow)
 		Dim DeleteFail As Boolean
 		Dim errLayout As String = StringTable.GetString39()
 		Using lock = ThisDocument.LockDocument
@@ -651,33 +651,33 @@ Partial Public Class ucLayouts
 						' only its row is removed.
 						If currentLayout Is Nothing Then
 							' 已刪除
-							RowFailures.Add(row)
+							RowsToRemove.Add(row)
 						ElseIf (LayoutManager.Current.LayoutCount = 2) Then
 							' At a count of 2 nothing is deleted; the name is added to the message
 							' instead, since a drawing must keep one layout.
 							DeleteFail = True
 							errLayout &= StringTable.GetString73() & currentLayout.LayoutName
 						Else
-							DeletionFailures.Add(currentLayout.LayoutName)
-							RowFailures.Add(row)
+							NamesToDelete.Add(currentLayout.LayoutName)
+							RowsToRemove.Add(row)
 						End If
 					End If
 				Next
 			End Using
 
-			For Each deleteName In DeletionFailures
+			For Each deleteName In NamesToDelete
 				Try
 					LayoutManager.Current.DeleteLayout(deleteName)
 					ThisEditor().WriteMessage("Deleted: " & deleteName & "   ")
 				Catch ex As Exception
 					DeleteFail = True
 					errLayout &= StringTable.GetString73() & deleteName
-					RowFailures.RemoveAll(Function(row) CStr(row.Cells(0).Value) = deleteName)
+					RowsToRemove.RemoveAll(Function(row) CStr(row.Cells(0).Value) = deleteName)
 				End Try
 			Next
 			' Holds both rows of already-erased layouts and rows of the layouts deleted above.
-			If RowFailures.Count > 0 Then
-				For Each row As DataGridViewRow In RowFailures
+			If RowsToRemove.Count > 0 Then
+				For Each row As DataGridViewRow In RowsToRemove
 					Try
 						LayoutGridView.Rows.Remove(row)
 					Catch ex As Exception
@@ -710,7 +710,7 @@ Partial Public Class ucLayouts
 		Freeze = True
 		Dim NextLayoutNumber As Integer
 		Dim NewLayoutName As String
-		Dim CurrentLayoutO As Layout = Nothing
+		Dim AnchorLayout As Layout = Nothing
 		Dim lo As LayoutManager = LayoutManager.Current
 		Using lock = ThisDocument.LockDocument
 			Using trans = NewTrans
@@ -731,10 +731,10 @@ Partial Public Class ucLayouts
 				End If
 
 				Dim LayoutTokens() As String = NewLayoutName.Split(New Char() {" "c, "-"c})
-				CurrentLayoutO = CurrentLayout
+				AnchorLayout = CurrentLayout
 				If LayoutTokens.Length = 1 Then
 					If IsNumeric(NewLayoutName) Then
-						CurrentLayoutO = CurrentLayout
+						AnchorLayout = CurrentLayout
 						NextLayoutNumber = Val(NewLayoutName)
 						' Nothing marks a purely numeric name, so the new name is the number
 						' alone.
@@ -743,7 +743,7 @@ Partial Public Class ucLayouts
 				Else
 					If IsNumeric(LayoutTokens(LayoutTokens.Length - 1)) Then
 						NextLayoutNumber = Val(LayoutTokens(LayoutTokens.Length - 1))
-						CurrentLayoutO = CurrentLayout
+						AnchorLayout = CurrentLayout
 						NewLayoutName = NewLayoutName.Remove(NewLayoutName.Length - LayoutTokens(LayoutTokens.Length - 1).Length)
 					End If
 				End If
@@ -762,12 +762,12 @@ Partial Public Class ucLayouts
 							NewLayoutID = lo.GetLayoutId(NewLayoutName & NextLayoutNumber)
 						End If
 						' A null id means the name is free. An existing layout is remembered in
-						' CurrentLayoutO, so the new tab goes after the last layout of the
+						' AnchorLayout, so the new tab goes after the last layout of the
 						' sequence.
 						If NewLayoutID.IsNull Then
 							Exit Do
 						Else
-							CurrentLayoutO = TryCast(trans.GetObject(NewLayoutID, OpenMode.ForRead), Layout)
+							AnchorLayout = TryCast(trans.GetObject(NewLayoutID, OpenMode.ForRead), Layout)
 						End If
 					Catch ex As Exception
 						' A lookup error also ends the search, and the current candidate name is
@@ -786,10 +786,10 @@ Partial Public Class ucLayouts
 				If CurrentLayout Is Nothing Then
 					lo.CreateLayout(NewLayoutName)
 				Else
-					If CurrentLayoutO Is Nothing Then
+					If AnchorLayout Is Nothing Then
 						newTabOrder = CurrentLayout.TabOrder + 1
 					Else
-						newTabOrder = CurrentLayoutO.TabOrder + 1
+						newTabOrder = AnchorLayout.TabOrder + 1
 					End If
 					lo.CloneLayout(CurrentLayout.LayoutName,
 								   NewLayoutName, newTabOrder)
@@ -826,13 +826,13 @@ Partial Public Class ucLayouts
 				With LayoutGridView
 					Dim RowIndex As Integer
 					Dim Row As DataGridViewRow
-					If CurrentLayoutO Is Nothing Then
+					If AnchorLayout Is Nothing Then
 						RowIndex = .Rows.Add() ' It gets added at the end
 						Row = .Rows(RowIndex)
 					Else
 						' The new row goes directly under the anchor layout's row, whether or not
 						' that row is hidden.
-						Dim anchorRow = RemedySearch(CurrentLayoutO)
+						Dim anchorRow = FindLayoutRow(AnchorLayout)
 						' It is inserted after the current layout
 						.Rows.Insert(anchorRow.Index + 1)
 						Row = .Rows(anchorRow.Index + 1)
@@ -869,14 +869,14 @@ Partial Public Class ucLayouts
 	Private Sub RefreshLayoutTabs()
 		LockWindowUpdate(Autodesk.AutoCAD.ApplicationServices.Core.Application.MainWindow.Handle)
 		' Makes mParent_StateChanged ignore palette events raised by the toggle.
-		mReactToLayoutChanges = True
+		mRefreshingLayoutTabs = True
 		Try
-			Dim YesVar As Boolean = CBool(CallByName(CallByName(CallByName(Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication, StringTable.GetString84(), CallType.Get), StringTable.GetString85(), CallType.Get), StringTable.GetString86(), CallType.Get))
+			Dim OriginalValue As Boolean = CBool(CallByName(CallByName(CallByName(Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication, StringTable.GetString84(), CallType.Get), StringTable.GetString85(), CallType.Get), StringTable.GetString86(), CallType.Get))
 			CallByName(CallByName(CallByName(Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication, StringTable.GetString84(), CallType.Get), StringTable.GetString85(), CallType.Get), StringTable.GetString86(), CallType.Let, False)
-			CallByName(CallByName(CallByName(Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication, StringTable.GetString84(), CallType.Get), StringTable.GetString85(), CallType.Get), StringTable.GetString86(), CallType.Let, YesVar)
+			CallByName(CallByName(CallByName(Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication, StringTable.GetString84(), CallType.Get), StringTable.GetString85(), CallType.Get), StringTable.GetString86(), CallType.Let, OriginalValue)
 		Catch ex As Exception
 		End Try
-		mReactToLayoutChanges = False
+		mRefreshingLayoutTabs = False
 		LockWindowUpdate(IntPtr.Zero)
 		DisplayCount()
 	End Sub
@@ -977,11 +977,11 @@ Partial Public Class ucLayouts
 					Select Case e.ClickedItem.Tag
 						Case 0
 							Dim msgPrompt As String = "For filtering purposes, separate them with commas e.g. *ass*, *ine*, abc*, *xyz"
-							Dim UserName = InputBox("Enter the wild cards:" & vbCrLf & msgPrompt, StringTable.GetString69(), IIf(_FilterString = StringTable.GetString92(), StringTable.GetString52(), _FilterString))
-							If UserName = StringTable.GetString39() Then
+							Dim NewFilter = InputBox("Enter the wild cards:" & vbCrLf & msgPrompt, StringTable.GetString69(), IIf(_FilterString = StringTable.GetString92(), StringTable.GetString52(), _FilterString))
+							If NewFilter = StringTable.GetString39() Then
 								Exit Sub
 							Else
-								_FilterString = UserName
+								_FilterString = NewFilter
 								SaveFilter()
 								RunFilter()
 							End If
@@ -1103,13 +1103,13 @@ Partial Public Class ucLayouts
 			Return True
 		ElseIf _FilterString = StringTable.GetString92() Then
 			Dim isHighlighted As Boolean = LayoutHelpers.HasTitleBlock(Layout)
-			LayoutHelpers.HighlightRow(RemedySearch(Layout), isHighlighted)
+			LayoutHelpers.HighlightRow(FindLayoutRow(Layout), isHighlighted)
 			Return isHighlighted
 		Else
 			Dim StringArray() As String = _FilterString.Split(","c)
-			For Each einFilter In StringArray
-				einFilter = einFilter.Trim.ToUpper
-				If Layout.LayoutName.ToUpper Like einFilter Then Return True
+			For Each pattern In StringArray
+				pattern = pattern.Trim.ToUpper
+				If Layout.LayoutName.ToUpper Like pattern Then Return True
 			Next
 		End If
 		Return False
@@ -1143,17 +1143,17 @@ Partial Public Class ucLayouts
 	Private Sub LayoutGridView_SelectionChangedDivider(ByVal sender As Object, ByVal e As EventArgs) Handles LayoutGridView.SelectionChanged
 		If _MouseDownEventArgs Is Nothing Then
 			_MouseDownRowCache = Nothing
-			_disableRepositionDialog = True
+			_suppressRowHeightChanged = True
 			For Each row As DataGridViewRow In LayoutGridView.Rows
 				If row.Selected AndAlso row.Index > 0 Then _MouseDownRowCache = row
 				If row.Index > 0 Then row.DividerHeight = 0
-				row.Height = CInt(My.Settings.RowHeight) + row.DividerHeight
+				row.Height = My.Settings.RowHeight + row.DividerHeight
 			Next
 			If _MouseDownRowCache IsNot Nothing Then
 				_MouseDownRowCache.DividerHeight = 7
 				_MouseDownRowCache.Height = _MouseDownRowCache.Height + _MouseDownRowCache.DividerHeight
 			End If
-			_disableRepositionDialog = False
+			_suppressRowHeightChanged = False
 		End If
 	End Sub
 
@@ -1165,8 +1165,8 @@ Partial Public Class ucLayouts
 	Private Sub LayoutGridView_MouseMove(ByVal sender As Object, ByVal e As MouseEventArgs) Handles LayoutGridView.MouseMove
 		' Set by MouseDown on the handle. The first move afterwards starts the drag and records
 		' where it began, so DragDrop can compare against it.
-		If _CopyRow Then
-			_CopyRow = False
+		If _DragPending Then
+			_DragPending = False
 			_MouseDownEventArgs = e
 			' The press may have changed the selection, so the rows captured while hovering are
 			' selected again before dragging.
@@ -1177,11 +1177,11 @@ Partial Public Class ucLayouts
 		Else
 			If _MouseDownRowCache IsNot Nothing Then
 				Dim CurrentRow As DataGridViewRow = Nothing
-				Dim hit_ As DataGridView.HitTestInfo
-				hit_ = LayoutGridView.HitTest(e.X, e.Y)
-				If hit_.RowIndex > 0 Then CurrentRow = LayoutGridView.Rows(hit_.RowIndex)
+				Dim hit As DataGridView.HitTestInfo
+				hit = LayoutGridView.HitTest(e.X, e.Y)
+				If hit.RowIndex > 0 Then CurrentRow = LayoutGridView.Rows(hit.RowIndex)
 				If CurrentRow IsNot Nothing AndAlso CurrentRow Is _MouseDownRowCache Then
-					Dim offset = CurrentRow.Height + hit_.RowY - e.Y
+					Dim offset = CurrentRow.Height + hit.RowY - e.Y
 					If offset < CurrentRow.DividerHeight Then
 						LayoutGridView.Cursor = Cursors.SizeAll
 					Else
@@ -1203,12 +1203,12 @@ Partial Public Class ucLayouts
 
 	Private Sub LayoutGridView_MouseDown(ByVal sender As Object, ByVal e As MouseEventArgs) Handles LayoutGridView.MouseDown
 		If LayoutGridView.Cursor = Cursors.SizeAll AndAlso e.Button = System.Windows.Forms.MouseButtons.Left Then
-			_CopyRow = True
+			_DragPending = True
 		End If
 	End Sub
 
 	Private Sub LayoutGridView_MouseUp(ByVal sender As Object, ByVal e As MouseEventArgs) Handles LayoutGridView.MouseUp
-		_CopyRow = False
+		_DragPending = False
 		_MouseDownEventArgs = Nothing
 	End Sub
 
@@ -1372,11 +1372,11 @@ DropDone:
 	''' 20 gives 12, and an 8.25 label font sets the cap at 16.5.
 	''' </summary>
 	Private Sub LayoutGridView_RowHeightChanged(ByVal sender As Object, ByVal e As DataGridViewRowEventArgs) Handles LayoutGridView.RowHeightChanged
-		If _disableRepositionDialog Then Exit Sub
-		_disableRepositionDialog = True
-		Dim NormalFontX As Single = Math.Min((e.Row.Height * 0.6), lbStatus.Font.Size * 2)
+		If _suppressRowHeightChanged Then Exit Sub
+		_suppressRowHeightChanged = True
+		Dim FontSize As Single = Math.Min((e.Row.Height * 0.6), lbStatus.Font.Size * 2)
 		Dim oriFont = LayoutGridView.DefaultCellStyle.Font
-		Dim mFont As New System.Drawing.Font(oriFont.Name, NormalFontX, oriFont.Style, oriFont.Unit)
+		Dim mFont As New System.Drawing.Font(oriFont.Name, FontSize, oriFont.Style, oriFont.Unit)
 		oriFont = Nothing
 		LayoutGridView.DefaultCellStyle.Font = mFont
 		LayoutHelpers.HighlightStyle.Font = mFont
@@ -1387,7 +1387,7 @@ DropDone:
 			row.Height = My.Settings.RowHeight + row.DividerHeight
 		Next
 		My.Settings.Save()
-		_disableRepositionDialog = False
+		_suppressRowHeightChanged = False
 	End Sub
 
 	Private Sub LayoutGridView_KeyDownHelp(ByVal sender As Object, ByVal e As KeyEventArgs) Handles Me.KeyDown, LayoutGridView.KeyDown, cmdAdd.KeyDown, cmdDelete.KeyDown, cmdActivate.KeyDown
