@@ -93,8 +93,6 @@ Friend Module LayoutHelpers
         If Not Commands.DevelopmentMode Then
             Exit Sub
         End If
-        Dim cellStyle As DataGridViewCellStyle
-        cellStyle = row.Cells(0).Style
         If SetUnderline Then
             row.Cells(0).Style = HighlightStyle
         Else

@@ -95,7 +95,6 @@ Partial Public Class ucLayouts
 			Dim objId = LayoutHelpers.GetCurrentLayoutId()
 			Dim objLayout = CType(trans.GetObject(objId, OpenMode.ForRead), Layout)
 			FindLayoutRow(objLayout)
-			objId = LayoutHelpers.GetCurrentLayoutId()
 			SelectLayout()
 		End Using
 	End Sub
@@ -1244,7 +1243,6 @@ Partial Public Class ucLayouts
 		End If
 
 		Dim rowtemplate As DataGridViewRow
-		Dim MigratedRows As Boolean
 		' Clones are inserted first and the originals removed afterwards, so InsertAfter keeps
 		' pointing at the intended row.
 		For Each rowtemplate In _MoveLayouts
@@ -1260,9 +1258,6 @@ Partial Public Class ucLayouts
 				InsertAfter += 1
 			End If
 			newRow.Selected = True
-			If Not MigratedRows Then
-				MigratedRows = True
-			End If
 		Next
 
 		For Each rowtemplate In _MoveLayouts
