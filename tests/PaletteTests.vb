@@ -1,8 +1,8 @@
 Imports App.Resources
 Imports LayoutPalette
 
-''' <summary>One short test a job, each through the plug-in as the host joins it.</summary>
-Public Class JobTests
+''' <summary>What a user does with the palette, each through the plug-in as the host loads it.</summary>
+Public Class PaletteTests
 
     <Fact>
     Public Sub LoadMakesTheLicenceAndWritesTheWelcomeLine()

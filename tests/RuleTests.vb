@@ -2,7 +2,7 @@ Imports App.Resources
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports LayoutPalette
 
-''' <summary>The rules, branches and error paths the jobs rest on, related cases grouped.</summary>
+''' <summary>The rules, branches and error paths that the palette's commands and the notifier rest on.</summary>
 Public Class RuleTests
 
     <Fact>
