@@ -100,7 +100,7 @@ Friend Module LayoutHelpers
         End If
     End Sub
 
-    Public Function MatchesPattern(ByVal str As String) As Boolean
+    Public Function ContainsPipe(ByVal str As String) As Boolean
         If str Like "*|*" Then
             Return True
         End If

@@ -89,7 +89,7 @@ Partial Public Class ucLayouts
 #Region "Notifier傳來的訊息"
 	Private Sub mNotifier_CurrentLayoutChanged() Handles mNotifier.CurrentLayoutChanged
 		' Any rename in progress ends before the current row is selected again, even while frozen.
-		If LayoutGridView_EditMode Then LayoutGridView_Mode(EditMode:=False)
+		If LayoutGridView_EditMode Then LayoutGridView_Mode(ActivateOnLeave:=False)
 		If Freeze Then Exit Sub
 		Using trans = NewTrans
 			Dim objId = LayoutHelpers.GetCurrentLayoutId()
@@ -463,17 +463,17 @@ Partial Public Class ucLayouts
 #End Region
 #Region "EditMode"
 	''' <summary>
-	''' Flips between read-only and edit mode whatever EditMode is; EditMode only decides whether
+	''' Flips between read-only and edit mode whatever ActivateOnLeave is, which only decides whether
 	''' leaving edit mode first activates the current row. Edit mode allows multi-select and F2 or
 	''' keystroke editing.
 	''' </summary>
-	Private Sub LayoutGridView_Mode(Optional ByVal EditMode As Boolean = True)
+	Private Sub LayoutGridView_Mode(Optional ByVal ActivateOnLeave As Boolean = True)
 		If LayoutGridView_EditMode Then
 			cmdEdit.Text = StringTable.GetString64()
 			LayoutGridView.EditMode = DataGridViewEditMode.EditProgrammatically
 			Freeze = True
 			Try
-				If EditMode Then ActivateCurrentRow(Nothing, Nothing)
+				If ActivateOnLeave Then ActivateCurrentRow(Nothing, Nothing)
 				LayoutGridView.MultiSelect = False
 				SelectLayout()
 			Catch ex As Exception
